@@ -639,7 +639,7 @@ Public Class BackupScheduler
         If Not My.Computer.FileSystem.FileExists(backupLogFile) Then
             MessageBox.Show("The Backup Service did not leave us a log file to read", "No Log File Found", MessageBoxButtons.OK)
         Else
-            System.Diagnostics.Process.Start("Notepad.exe", backupLogFile)
+            System.Diagnostics.Process.Start("Notepad.exe", """" & backupLogFile & """")
         End If
 
     End Sub

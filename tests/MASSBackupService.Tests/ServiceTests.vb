@@ -89,7 +89,7 @@ Public Class SchedulingTests
 
     <Fact>
     Public Sub MinutesAfterStartCountFromTheWholeMinute()
-        WriteIni("/fb\bin\nbackup.exe", "21:0:5", "cust;cust;B;/backups")
+        WriteIni("/fb\bin\nbackup.exe", "0:0:5", "cust;cust;B;/backups")
         Dim service As New ServiceHost
         Dim before As Date = Now
         Dim show As Date = ScheduledShow(service)

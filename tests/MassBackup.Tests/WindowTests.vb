@@ -13,16 +13,17 @@ Public Class FirebirdService
         Process.Start(New ProcessStartInfo("bash", Firebird.Folder & "/start-service.sh") With {.UseShellExecute = False}).WaitForExit()
         Assert.Equal(ServiceControllerStatus.Running, service.Status)
         ' Firebird is up once it listens; a stop before then can be lost.
-        Dim giveUp As Date = Now.AddSeconds(30)
-        Do
-            Try
-                Call New Net.Sockets.TcpClient("localhost", 3050).Close()
-                Exit Do
-            Catch ex As Net.Sockets.SocketException When Now < giveUp
-                Threading.Thread.Sleep(100)
-            End Try
-        Loop
+        WindowTests.WaitUntil(AddressOf Listening)
     End Sub
+
+    Private Shared Function Listening() As Boolean
+        Try
+            Call New Net.Sockets.TcpClient("localhost", 3050).Close()
+            Return True
+        Catch ex As Net.Sockets.SocketException
+            Return False
+        End Try
+    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         service.Stop()
@@ -101,7 +102,7 @@ Public Class WindowTests
         End Get
     End Property
 
-    Private Shared Sub WaitUntil(condition As Func(Of Boolean))
+    Friend Shared Sub WaitUntil(condition As Func(Of Boolean))
         Dim giveUp As Date = Now.AddSeconds(30)
         Do Until condition() OrElse Now > giveUp
             Threading.Thread.Sleep(100)

@@ -12,18 +12,7 @@ Public Class FirebirdService
         Environment.SetEnvironmentVariable("SC", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "sc.exe"))
         Process.Start(New ProcessStartInfo("bash", Firebird.Folder & "/start-service.sh") With {.UseShellExecute = False}).WaitForExit()
         Assert.Equal(ServiceControllerStatus.Running, service.Status)
-        ' Firebird is up once it listens; a stop before then can be lost.
-        WindowTests.WaitUntil(AddressOf Listening)
     End Sub
-
-    Private Shared Function Listening() As Boolean
-        Try
-            Call New Net.Sockets.TcpClient("localhost", 3050).Close()
-            Return True
-        Catch ex As Net.Sockets.SocketException
-            Return False
-        End Try
-    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         service.Stop()

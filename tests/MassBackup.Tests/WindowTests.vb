@@ -91,7 +91,7 @@ Public Class WindowTests
         End Get
     End Property
 
-    Friend Shared Sub WaitUntil(condition As Func(Of Boolean))
+    Private Shared Sub WaitUntil(condition As Func(Of Boolean))
         Dim giveUp As Date = Now.AddSeconds(30)
         Do Until condition() OrElse Now > giveUp
             Threading.Thread.Sleep(100)

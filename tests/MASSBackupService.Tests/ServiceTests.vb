@@ -38,10 +38,7 @@ Public Class ServiceHost
 End Class
 
 Public Class ServiceLifeTests
-
-    Public Sub New()
-        File.Delete(LogFile)
-    End Sub
+    Inherits SettingsTest
 
     <Fact>
     Public Sub StartStopAndShutdownAreLogged()
@@ -74,10 +71,7 @@ Public Class ServiceLifeTests
 End Class
 
 Public Class SchedulingTests
-
-    Public Sub New()
-        File.Delete(LogFile)
-    End Sub
+    Inherits SettingsTest
 
     Private Shared Function ScheduledShow(service As ServiceHost) As Date
         service.Start()
@@ -132,19 +126,19 @@ Public Class SchedulingTests
 End Class
 
 Public Class ShowTests
-    Implements IDisposable
+    Inherits SettingsTest
 
     Private ReadOnly firebird As New FirebirdCopy("cust")
     Private ReadOnly backups As String = firebird.Folder & "/backups"
 
     Public Sub New()
-        File.Delete(LogFile)
         Directory.CreateDirectory(backups)
         firebird.CreateDatabase("cust")
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Overrides Sub Dispose()
         firebird.Dispose()
+        MyBase.Dispose()
     End Sub
 
     Private Sub RunShow(task As String)

@@ -23,7 +23,8 @@ Public Class FirebirdService
 End Class
 
 Public Class WindowTests
-    Implements IClassFixture(Of FirebirdService), IDisposable
+    Inherits SettingsTest
+    Implements IClassFixture(Of FirebirdService)
 
     Private ReadOnly firebird As FirebirdCopy
     Private ReadOnly massBackup As New ServiceController("MASSBackupS")
@@ -36,12 +37,11 @@ Public Class WindowTests
 
     Public Sub New(service As FirebirdService)
         firebird = service.Firebird
-        File.Delete(LogFile)
         WriteIni(firebird.NBackup, "21:0:0")
         answerer.Start()
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Overrides Sub Dispose()
         answerer.Dispose()
         If window IsNot Nothing Then window.Dispose()
         Try
@@ -51,6 +51,7 @@ Public Class WindowTests
         Catch ex As InvalidOperationException
             ' Not installed.
         End Try
+        MyBase.Dispose()
     End Sub
 
     Private Sub AnswerBoxes(sender As Object, e As EventArgs) Handles answerer.Tick

@@ -7,7 +7,6 @@ Public Module Settings
     Public ReadOnly LogFile As String = Folder & "/MASSBackup.log"
 
     Public Sub WriteIni(ParamArray lines() As String)
-        IO.Directory.CreateDirectory(Folder)
         IO.File.WriteAllLines(IniFile, lines)
     End Sub
 
@@ -30,6 +29,23 @@ Public Module Settings
     End Function
 
 End Module
+
+' A test starts as the window leaves a new machine, with the settings folder made and no log, and
+' leaves no ini or log of its own behind.
+Public MustInherit Class SettingsTest
+    Implements IDisposable
+
+    Public Sub New()
+        IO.Directory.CreateDirectory(Folder)
+        IO.File.Delete(LogFile)
+    End Sub
+
+    Public Overridable Sub Dispose() Implements IDisposable.Dispose
+        IO.File.Delete(IniFile)
+        IO.File.Delete(LogFile)
+    End Sub
+
+End Class
 
 Public Class FirebirdCopy
     Implements IDisposable

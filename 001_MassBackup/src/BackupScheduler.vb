@@ -173,8 +173,8 @@ Public Class BackupScheduler
             GetServiceStatus = ServiceControl.Status
             result &= "Installed and ..." & vbCrLf
             ' On the first pass the status read above is used. A pending state waits up to 10
-            ' seconds and then reads the status again. A timeout leaves StatusPending set, so the
-            ' wait repeats. Any other error, and any state not listed here, ends the loop.
+            ' seconds and then reads the status again. A timeout or any other error, and any state
+            ' not listed here, ends the loop, and a timeout leaves the pending state shown.
             Do
                 Try
                     If StatusPending Then
@@ -206,6 +206,7 @@ Public Class BackupScheduler
                     End Select
                 Catch ex As ServiceProcess.TimeoutException
                     result &= "'" & ex.Message & "'" & vbCrLf
+                    StatusPending = False
                 Catch ex As Exception
                     result &= "'" & ex.Message & "'" & vbCrLf
                     StatusPending = False
@@ -302,8 +303,9 @@ Public Class BackupScheduler
 
             If My.Computer.FileSystem.DirectoryExists(mainProfilePath) Then
 
-                ' False overwrites the file, so the task list saved is exactly BCKTasks.
-                IniStreamWriter = New IO.StreamWriter(iniFile, False, System.Text.Encoding.Default)
+                ' False overwrites the file, so the task list saved is exactly BCKTasks. It is
+                ' written in UTF-8, as LoadIni and the service read it.
+                IniStreamWriter = New IO.StreamWriter(iniFile, False)
 
                 'The Path to Firebird's nBackup
                 IniStreamWriter.WriteLine(Me.txtFBPath.Text)
@@ -565,19 +567,19 @@ Public Class BackupScheduler
     End Sub
 
     Private Sub BackupScheduler_Shown(sender As Object, e As System.EventArgs) Handles MyBase.Shown
+        Dim AllDBs As System.IO.StreamReader = Nothing
         Try
             ' "C:\Firebird\bin\nbackup.exe" becomes "C:\Firebird\aliases.conf". The match is
             ' case-sensitive.
-            Dim AllDBs As New System.IO.StreamReader(Me.txtFBPath.Text.Replace("\bin\nbackup.exe", "\aliases.conf"))
+            AllDBs = New System.IO.StreamReader(Me.txtFBPath.Text.Replace("\bin\nbackup.exe", "\aliases.conf"))
             Dim UnSplit As String
             Dim ID() As String
             Dim lvi As ListViewItem
 
             While Not AllDBs.EndOfStream
                 UnSplit = AllDBs.ReadLine
-                If Not UnSplit.StartsWith("#") Then
-                    ' A line without "=" makes ID(1) throw, which ends the whole read in the catch
-                    ' and keeps the aliases added so far.
+                ' A line without "=", such as a blank line, holds no alias and is passed over.
+                If Not UnSplit.StartsWith("#") AndAlso UnSplit.Contains("=") Then
                     ID = UnSplit.Split(New Char() {"="})
 
                     lvi = New ListViewItem
@@ -590,9 +592,10 @@ Public Class BackupScheduler
                     lvAvailable.Items.Add(lvi)
                 End If
             End While
-            AllDBs.Close()
         Catch ex As Exception
             MessageBox.Show(Me.txtFBPath.Text.Replace("\bin\nbackup.exe", "\aliases.conf") & " could not be read", "Firebird folder error", MessageBoxButtons.OK)
+        Finally
+            If Not AllDBs Is Nothing Then AllDBs.Close()
         End Try
     End Sub
 

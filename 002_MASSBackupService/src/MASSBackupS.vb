@@ -154,6 +154,15 @@ Public Class MASSBackupS
                         nextShow = New Date(Now.Year, Now.Month, Now.Day, Now.Hour, Now.Minute, 0)
                         nextShow = DateAdd(DateInterval.Minute, 2, nextShow)
                     End If
+                ElseIf backupTime.GetUpperBound(0) = 2 AndAlso CInt(backupTime(2)) > 0 Then
+                    ' Interval mode keeps a show that is still ahead. Once it has run, the next one
+                    ' is again that many minutes after the current whole minute.
+                    If shotime > Now Then
+                        nextShow = shotime
+                    Else
+                        nextShow = New Date(Now.Year, Now.Month, Now.Day, Now.Hour, Now.Minute, 0)
+                        nextShow = DateAdd(DateInterval.Minute, CInt(backupTime(2)), nextShow)
+                    End If
                 Else
                     If nextShow <= Now Then
                         nextShow = DateAdd(DateInterval.Day, 1, nextShow)
@@ -194,12 +203,14 @@ Public Class MASSBackupS
             startedat = Now
             WriteLog("ShowTime!")
             Dim iniRows() As String = ReadIni()
+            ' Without its ini the service hibernates, as ReadIni has logged.
+            If iniRows Is Nothing Then Exit Sub
 
-            ' All backups run before any restore, each in ini order. Every row needs at least four
-            ' fields.
+            ' All backups run before any restore, each in ini order. A row with fewer than four
+            ' fields, such as a blank line, is passed over.
             For Each row In iniRows
                 Dim rowVals() As String = row.Split(";")
-                If rowVals(2) = "B" Then
+                If rowVals.GetUpperBound(0) > 2 AndAlso rowVals(2) = "B" Then
                     WriteLog("Performing Backup of " + rowVals(1))
                     WriteLog("     with alias " + rowVals(0))
                     WriteLog("     to " + rowVals(3))
@@ -208,7 +219,7 @@ Public Class MASSBackupS
             Next
             For Each row In iniRows
                 Dim rowVals() As String = row.Split(";")
-                If rowVals(2) = "R" Then
+                If rowVals.GetUpperBound(0) > 2 AndAlso rowVals(2) = "R" Then
                     WriteLog("Performing Restore of " + rowVals(1))
                     WriteLog("     with alias " + rowVals(0))
                     WriteLog("     from " + rowVals(3))
@@ -258,6 +269,7 @@ Public Class MASSBackupS
         Dim backupProc As New Process()
         Dim error_message As String
         Dim chunk(4096) As Byte
+        Dim backupzip As GZipStream = Nothing
         Try
             WriteLog("     Level " + BCKLevel.ToString + " backup started")
             ' backupExe is set by ReadIni from the first line of the ini.
@@ -268,7 +280,7 @@ Public Class MASSBackupS
             backupProc.StartInfo.RedirectStandardError = True
             backupProc.StartInfo.RedirectStandardOutput = True
             backupProc.Start()
-            Dim backupzip As New GZipStream(File.Create(Tofile + ".nbkz"), CompressionMode.Compress)
+            backupzip = New GZipStream(File.Create(Tofile + ".nbkz"), CompressionMode.Compress)
             Dim bwriter As New BinaryWriter(backupzip)
             Dim rByte As Integer
             ' stdout is drained completely before WaitForExit, so the backup process is not
@@ -291,9 +303,19 @@ Public Class MASSBackupS
                 WriteLog("     Success.")
             Else
                 WriteLog("     Failed! " + error_message)
+                ' The file holds no usable backup, and the next show would build on it.
+                File.Delete(Tofile + ".nbkz")
             End If
         Catch ex As Exception
             WriteLog("     Failed during zip or backup ! " + ex.Message)
+            ' The file is released and removed, as it holds no usable backup either.
+            If backupzip IsNot Nothing Then
+                Try
+                    backupzip.Dispose()
+                Catch
+                End Try
+                File.Delete(Tofile + ".nbkz")
+            End If
             Exit Sub
         Finally
             backupProc.Close()
@@ -362,11 +384,19 @@ Public Class MASSBackupS
                     breader = New BinaryReader(zipstream)
                     writestream = New FileStream(lev0, FileMode.Create, FileAccess.Write)
                     bwriter = New BinaryWriter(writestream)
-                    read = breader.BaseStream.Read(chunk, 0, chunk.Length)
-                    While (read <> 0)
-                        bwriter.Write(chunk, 0, read)
+                    Try
                         read = breader.BaseStream.Read(chunk, 0, chunk.Length)
-                    End While
+                        While (read <> 0)
+                            bwriter.Write(chunk, 0, read)
+                            read = breader.BaseStream.Read(chunk, 0, chunk.Length)
+                        End While
+                    Catch
+                        ' A partly unpacked file would be newer than its zip and reused next time.
+                        breader.Close()
+                        bwriter.Close()
+                        My.Computer.FileSystem.DeleteFile(lev0)
+                        Throw
+                    End Try
                     breader.Close()
                     breader.Dispose()
                     bwriter.Close()
@@ -393,11 +423,19 @@ Public Class MASSBackupS
                     breader = New BinaryReader(zipstream)
                     writestream = New FileStream(lev1, FileMode.Create, FileAccess.Write)
                     bwriter = New BinaryWriter(writestream)
-                    read = breader.BaseStream.Read(chunk, 0, chunk.Length)
-                    While (read <> 0)
-                        bwriter.Write(chunk, 0, read)
+                    Try
                         read = breader.BaseStream.Read(chunk, 0, chunk.Length)
-                    End While
+                        While (read <> 0)
+                            bwriter.Write(chunk, 0, read)
+                            read = breader.BaseStream.Read(chunk, 0, chunk.Length)
+                        End While
+                    Catch
+                        ' A partly unpacked file would be newer than its zip and reused next time.
+                        breader.Close()
+                        bwriter.Close()
+                        My.Computer.FileSystem.DeleteFile(lev1)
+                        Throw
+                    End Try
                     breader.Close()
                     breader.Dispose()
                     bwriter.Close()

@@ -26,6 +26,12 @@ Public Class ServiceHost
         End Get
     End Property
 
+    ' The tick of the show, as the timer rings at the time that the last check scheduled.
+    Public Sub TickAtShowTime()
+        GetType(Global.MASSBackupService.MASSBackupS).GetField("shotime", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(Me, Now)
+        Tick()
+    End Sub
+
     ' A service started with "N minutes after start" in the ini: the first tick schedules, the second is the show.
     Public Shared Sub RunShow()
         Dim service As New ServiceHost
@@ -77,8 +83,16 @@ Public Class SchedulingTests
         service.Start()
         service.Tick()
         service.StopService()
-        Dim line As String = ReadLog().Split({vbCrLf, vbLf}, StringSplitOptions.None).Single(Function(l) l.Contains("ShowTime @ "))
-        Return Date.Parse(line.Substring(line.IndexOf("ShowTime @ ") + 11))
+        Return LoggedShows().Single()
+    End Function
+
+    Private Shared Function LoggedShows() As Date()
+        Dim lines = ReadLog().Split({vbCrLf, vbLf}, StringSplitOptions.None).Where(Function(l) l.Contains("ShowTime @ "))
+        Return lines.Select(Function(l) Date.Parse(l.Substring(l.IndexOf("ShowTime @ ") + 11))).ToArray()
+    End Function
+
+    Private Shared Function MinutesAfter(minutes As Integer, ParamArray times() As Date) As IEnumerable(Of Date)
+        Return times.Select(Function(t) New Date(t.Year, t.Month, t.Day, t.Hour, t.Minute, 0).AddMinutes(minutes))
     End Function
 
     <Fact>
@@ -88,9 +102,32 @@ Public Class SchedulingTests
         Dim before As Date = Now
         Dim show As Date = ScheduledShow(service)
         Dim after As Date = Now
-        Assert.Contains(show, {before, after}.Select(Function(t) New Date(t.Year, t.Month, t.Day, t.Hour, t.Minute, 0).AddMinutes(5)))
+        Assert.Contains(show, MinutesAfter(5, before, after))
         ' Under 15 minutes away, the timer is armed for the show itself.
         Assert.InRange(service.TimerInterval, 200000, 300000)
+    End Sub
+
+    <Fact>
+    Public Sub MinutesAfterStartHoldAtEachCheckAndCountAgainAfterEachShow()
+        WriteIni("/fb\bin\nbackup.exe", "0:0:20", "cust;cust;B;/backups")
+        Dim service As New ServiceHost
+        service.Start()
+        service.Tick()
+        service.Tick()
+        service.StopService()
+        Assert.Single(LoggedShows())
+
+        WriteIni("/fb\bin\nbackup.exe", "0:0:5", "cust;cust;B;/backups")
+        service = New ServiceHost
+        service.Start()
+        service.Tick()
+        service.TickAtShowTime()
+        Dim before As Date = Now
+        service.Tick()
+        Dim after As Date = Now
+        service.StopService()
+        Assert.Contains("Finis.", ReadLog())
+        Assert.Contains(LoggedShows().Last(), MinutesAfter(5, before, after))
     End Sub
 
     <Fact>
@@ -121,6 +158,26 @@ Public Class SchedulingTests
         service.Tick()
         Assert.Contains("Essential values not found in MASSBackup.ini! Hibernating until manual wakeup.", ReadLog())
         Assert.DoesNotContain("ShowTime @", ReadLog())
+    End Sub
+
+    <Fact>
+    Public Sub AShowPassesOverShortRowsAndHibernatesWhenItsIniIsGone()
+        WriteIni("/fb\bin\nbackup.exe", "0:0:5", "", "cust;cust")
+        Dim service As New ServiceHost
+        service.Start()
+        service.Tick()
+        service.Tick()
+        service.StopService()
+        Assert.Contains("Finis.", ReadLog())
+        Assert.Equal(30000, service.TimerInterval)
+
+        service = New ServiceHost
+        service.Start()
+        service.Tick()
+        File.Delete(IniFile)
+        service.Tick()
+        service.StopService()
+        Assert.Contains("MASSBackup.ini not found! Hibernating till manual wakeup.", ReadLog())
     End Sub
 
 End Class
@@ -166,6 +223,14 @@ Public Class ShowTests
         Assert.False(File.Exists(level1))
         Assert.True(File.GetLastWriteTime(level0) > firstFull)
         Assert.DoesNotContain("Failed", ReadLog())
+    End Sub
+
+    <Fact>
+    Public Sub AFailedBackupLeavesNoFileForTheNextShowToBuildOn()
+        File.Delete(firebird.DatabasePath("cust"))
+        RunShow("B")
+        Assert.Contains("     Failed! ", ReadLog())
+        Assert.False(File.Exists(backups & "/cust_0.nbk.nbkz"))
     End Sub
 
     <Fact>

@@ -155,6 +155,24 @@ Public Class WindowTests
     End Sub
 
     <Fact>
+    Public Sub StopShowsAServiceStuckStoppingAfterOneWait()
+        Using key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SYSTEM\CurrentControlSet\Services\MASSBackupS")
+            key.SetValue("ServiceName", "MASSBackupS")
+            key.SetValue("ImagePath", "/bin/sh -c ""trap '' TERM; exec sleep 60""")
+        End Using
+        massBackup.Start()
+        Open()
+        ' The service ignores the stop. It is killed after the window's wait, or after 25 seconds.
+        Dim pid As Object = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\MASSBackupS").GetValue("ProcessId")
+        Dim kill As Action = Sub() Process.Start("kill", "-KILL " & pid.ToString).WaitForExit()
+        Using killer As New Threading.Timer(Sub(state) kill(), Nothing, 25000, Threading.Timeout.Infinite)
+            Click("Button3")
+        End Using
+        kill()
+        Assert.Equal("MASS Backup Service is Installed and ..." & vbCrLf & "Stopping ..." & vbCrLf & "'Time out has expired and the operation has not been completed.'", Status)
+    End Sub
+
+    <Fact>
     Public Sub UninstallRemovesTheService()
         Open()
         Click("Button1")

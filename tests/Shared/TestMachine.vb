@@ -65,7 +65,8 @@ Public Class FirebirdCopy
             stubs = IO.Path.GetDirectoryName(stubs.TrimEnd("/"c))
         Loop
         Run("cp", "-a """ & IO.Path.Combine(stubs, "stubs/firebird") & """ """ & Folder & """")
-        IO.File.WriteAllLines(Folder & "/aliases.conf", {"# aliases of this copy"}.Concat(aliases.Select(Function(a) a & " = " & DatabasePath(a))))
+        ' A blank line after the comment, as in Firebird's own aliases.conf.
+        IO.File.WriteAllLines(Folder & "/aliases.conf", {"# aliases of this copy", ""}.Concat(aliases.Select(Function(a) a & " = " & DatabasePath(a))))
     End Sub
 
     Public Function DatabasePath(dbAlias As String) As String

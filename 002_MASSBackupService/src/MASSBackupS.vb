@@ -686,8 +686,9 @@ Public Class MASSBackupS
     End Function
 
     Private Function WriteLog(ByVal logMes As String) As Boolean
-        ' The file is opened and closed for every message, so it is never held between writes.
-        Using writetolog As StreamWriter = New StreamWriter(logFile, True, System.Text.Encoding.Default)
+        ' The file is opened and closed for every message, so it is never held between writes. It is
+        ' written in UTF-8 with no byte order mark, as the ini is.
+        Using writetolog As StreamWriter = New StreamWriter(logFile, True)
             ' A bare vbCrLf writes a blank separator line with no timestamp.
             If logMes = vbCrLf Then
                 writetolog.WriteLine(logMes)

@@ -56,6 +56,8 @@ Public Class ServiceLifeTests
         Assert.Matches(" :- MASSBackup Service V.* started", log)
         Assert.Contains("MASSBackup Service stopped by control module", log)
         Assert.Contains("System ShutDown!", log)
+        ' A new log begins with its first line, not with a byte order mark.
+        Assert.NotEqual(&HEF, File.ReadAllBytes(LogFile)(0))
     End Sub
 
     <Fact>

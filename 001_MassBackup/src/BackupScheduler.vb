@@ -22,7 +22,6 @@ Public Class BackupScheduler
 #Region "- Form -"
 
     Private Sub BackupScheduler_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        Dim MinuteValue As Date = Now
         Dim FirebirdPresent As Boolean = False
 
         'Set Path for MASSBackupService.exe
@@ -148,7 +147,6 @@ Public Class BackupScheduler
         Application.DoEvents()
 
         Try
-            Dim ServiceControl As New ServiceProcess.ServiceController(ServiceName)
             ' "/u" makes InstallHelper uninstall the service in the same executable.
             ManagedInstallerClass.InstallHelper(New String() {"/u", BackupServicePath})
         Catch ex As Exception
@@ -378,11 +376,10 @@ Public Class BackupScheduler
 #Region "- Backup Paths iDBBackup[Valuer] -"
 
     Private Sub btnBrowse_Click(sender As System.Object, e As System.EventArgs) Handles btniDBPath.Click
-        Dim idx As Integer = lvTasks.SelectedIndices(0)
-        Dim BackupPath As New FolderBrowserDialog
+        Dim folderPicker As New FolderBrowserDialog
         Dim act As String = IIf(rbtnBackup.Checked, "backup", "restore")
 
-        With BackupPath
+        With folderPicker
             .Description = "Select the " & act & " folder for " & lvTasks.SelectedItems(0).Text
             .RootFolder = System.Environment.SpecialFolder.MyComputer
             .SelectedPath = txtiBCKPath.Text

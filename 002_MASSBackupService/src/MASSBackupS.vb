@@ -82,7 +82,7 @@ Public Class MASSBackupS
             End If
         End If
 
-        WriteLog("MASSBackup Service V" + Application.ProductVersion.ToString + " started" + vbCrLf)
+        WriteLog("MASSBackup Service V" + Application.ProductVersion + " started" + vbCrLf)
 
         ' The first tick comes after the 30-second designer interval. checkrun starts True, so
         ' that tick schedules.
